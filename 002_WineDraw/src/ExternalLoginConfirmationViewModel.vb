@@ -1,0 +1,3 @@
+Public Class ExternalLoginConfirmationViewModel
+    Inherits ForgotPasswordViewModel
+End Class

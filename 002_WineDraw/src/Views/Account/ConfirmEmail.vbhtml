@@ -1,0 +1,1 @@
+<h2>Thank you for confirming your email.</h2>

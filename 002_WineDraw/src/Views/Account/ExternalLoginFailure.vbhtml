@@ -1,0 +1,1 @@
+<h2>Unsuccessful login with service.</h2>

@@ -1,0 +1,1 @@
+<h2>Please check your email to reset your password.</h2>

@@ -1,0 +1,8 @@
+@ModelType RegisterViewModel
+<h2>Register</h2>
+@Using Html.BeginForm()
+    @Html.AntiForgeryToken()
+    @Html.ValidationSummary()
+    @Html.EditorForModel()
+    @<input type="submit" value="Submit" />
+End Using

@@ -1,0 +1,2 @@
+<h2>WineDraw</h2>
+<p>The Christmas party elimination game.</p>

@@ -1,0 +1,1 @@
+<h2>@ViewData("Message")</h2>
