@@ -74,6 +74,19 @@ Public Class GameTests
     End Sub
 
     <Fact>
+    Public Sub EliminateStoresItsTimeWhateverTheCulture()
+        AddPlayer(1, "Ann", 1)
+        Dim ann = Players.Fetch()(0), culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
+        Try
+            GetType(Player).GetMethod("Eliminate", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(ann, Nothing)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+        Assert.Equal(ann.EliminationDate.Value.ToString("s"), Players.Fetch()(0).EliminationDate.Value.ToString("s"))
+    End Sub
+
+    <Fact>
     Public Sub WinnersShowsOnlyTeamsWithAPlayerLeft()
         AddPlayer(1, "Ann", 1, #12/14/2026 9:00:00 PM#)
         AddPlayer(2, "Bob", 2, #12/14/2026 9:00:00 PM#)

@@ -20,13 +20,13 @@ Public Class Player
         Me.EliminationDate = DirectCast(Nothing, DateTime?)
     End Sub
     Friend Sub Eliminate()
-        ' Set before the UPDATE so the object and the saved row hold the same time; CStr formats
-        ' it with the current culture.
+        ' Set before the UPDATE so the object and the saved row hold the same time; the sortable
+        ' format "s" (yyyy-MM-ddTHH:mm:ss) reads the same in every culture and in the database.
         Me.EliminationDate = Now
         DBConn.ExecuteNonReader(String.Format(
             "UPDATE [Players] " &
             "SET [EliminationDate] = {0} " &
-            "WHERE [Id]={1}", DBConn.SqlParse(CStr(Me.EliminationDate.Value)), Me.Id))
+            "WHERE [Id]={1}", DBConn.SqlParse(Me.EliminationDate.Value.ToString("s")), Me.Id))
     End Sub
     Public ReadOnly Property isElim As Boolean
         Get
