@@ -3,11 +3,11 @@
 # ./run.sh start: builds, starts the site and its services, serves http://127.0.0.1:8080/ until Ctrl-C.
 set -eu
 cd "$(dirname "$0")"
-root=$PWD site=$PWD/002_WineDraw/src data=$PWD/.data/$1
+root=$PWD site=$PWD/WineDraw/src data=$PWD/.data/$1
 
 build() {
     dotnet build -nologo -v q tests/WineDraw.Tests.vbproj
-    dotnet build -nologo -v q 001_WineDrawFoundation/example/FetchTeamsFtpExample.vbproj
+    dotnet build -nologo -v q WineDrawFoundation/example/FetchTeamsFtpExample.vbproj
 }
 
 stop() {
@@ -32,10 +32,10 @@ CREATE USER 'winedraw'@'127.0.0.1' IDENTIFIED BY 'winedraw';
 GRANT ALL ON *.* TO 'winedraw'@'127.0.0.1';
 CREATE DATABASE WineDraw;
 USE WineDraw;
-SOURCE $root/001_WineDrawFoundation/data/Players.sql
+SOURCE $root/WineDrawFoundation/data/Players.sql
 SQL
     fi
-    /usr/bin/python3 -m pyftpdlib -i 127.0.0.1 -p 2121 -d 001_WineDrawFoundation/data >"$data/ftp.log" 2>&1 &
+    /usr/bin/python3 -m pyftpdlib -i 127.0.0.1 -p 2121 -d WineDrawFoundation/data >"$data/ftp.log" 2>&1 &
     /usr/bin/python3 -u -m smtpd -n -c DebuggingServer 127.0.0.1:2525 >"$data/mail.log" 2>&1 &
     PATH=$site/bin/roslyn:$PATH fastcgi-mono-server4 --applications=/:"$site" --socket=tcp:127.0.0.1:9000 >"$data/site.log" 2>&1 &
     cat >"$data/nginx.conf" <<NGINX
