@@ -17,7 +17,7 @@ Public Class Player
         Me.Id = id
         Me.TeamNum = team
         Me.Name = name
-        Me.EliminationDate = DirectCast(Nothing, DateTime?)
+        Me.EliminationDate = Nothing
     End Sub
     Friend Sub Eliminate()
         ' Set before the UPDATE so the object and the saved row hold the same time; the sortable
