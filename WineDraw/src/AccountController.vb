@@ -109,7 +109,7 @@ Public Class AccountController
         ' The following code protects for brute force attacks against the two factor codes.
         ' If a user enters incorrect codes for a specified amount of time then the user account
         ' will be locked out for a specified amount of time.
-        ' You can configure the account lockout settings in IdentityConfig
+        ' You can configure the account lockout settings in ApplicationUserManager.Create
         Dim result = Await SignInManager.TwoFactorSignInAsync(model.Provider, model.Code, isPersistent:=model.RememberMe, rememberBrowser:=model.RememberBrowser)
         Select Case result
             Case SignInStatus.Success
@@ -400,8 +400,8 @@ Public Class AccountController
     Private Sub AddErrors(result As IdentityResult)
         ' Errors are added under the empty key, so they appear in the validation summary rather
         ' than beside a field.
-        For Each o In result.Errors
-            ModelState.AddModelError("", o)
+        For Each errorMessage In result.Errors
+            ModelState.AddModelError("", errorMessage)
         Next
     End Sub
 
@@ -424,10 +424,10 @@ Public Class AccountController
             Me.New(provider, redirectUri, Nothing)
         End Sub
 
-        Public Sub New(provider As String, redirect As String, user As String)
+        Public Sub New(provider As String, redirectUri As String, userId As String)
             LoginProvider = provider
-            RedirectUri = redirect
-            UserId = user
+            Me.RedirectUri = redirectUri
+            Me.UserId = userId
         End Sub
 
         Public Property LoginProvider As String
